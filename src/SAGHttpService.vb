@@ -43,6 +43,32 @@ Public Class SAGHttpService
         mUserAgentWHR = vUserAgent
     End Sub
 
+    Public Function SendRequest(ByVal vMethod As String, ByVal vURL As String, ByVal vData As String) As String
+        Dim Result As String
+        Try
+            req = CType(WebRequest.Create(vURL), HttpWebRequest)
+            req.Method = vMethod
+            req.CookieContainer = tempCookies
+            If MyProxy IsNot Nothing Then req.Proxy = MyProxy
+            If mUserAgentWHR IsNot Nothing Then req.UserAgent = mUserAgentWHR
+            If vData <> "" Then
+                Dim DataBytes() As Byte = Encoding.UTF8.GetBytes(vData)
+                Using ReqStream As Stream = req.GetRequestStream
+                    ReqStream.Write(DataBytes, 0, DataBytes.Length)
+                End Using
+            End If
+            resp = CType(req.GetResponse, HttpWebResponse)
+            Using Body As New MemoryStream
+                resp.GetResponseStream.CopyTo(Body)
+                RespBytes = Body.ToArray
+            End Using
+            Result = "OK"
+        Catch ex As Exception
+            Result = "ERROR:" + ex.ToString
+        End Try
+        Return Result
+    End Function
+
     Public Function GetResponseHeader(ByVal vHName As String) As String
         Dim Result As String = resp.Headers(vHName).ToString
         Return Result
