@@ -13,15 +13,16 @@ Public Class SAGHttpServiceTests
         Dim Port As Integer = FreePort()
         Listener.Prefixes.Add("http://*:" & Port & "/")
         Listener.Start()
+        Dim Bytes() As Byte = Encoding.UTF8.GetBytes(vText)
         Task.Run(Sub()
                      For i As Integer = 1 To vCount
                          Dim Context As HttpListenerContext = Listener.GetContext
                          vHandler(Context)
-                         Dim Bytes() As Byte = Encoding.UTF8.GetBytes(vText)
                          Context.Response.ContentLength64 = Bytes.Length
                          Context.Response.OutputStream.Write(Bytes, 0, Bytes.Length)
                          Context.Response.Close()
                      Next
+                     Listener.Stop()
                  End Sub)
         Return "http://localhost:" & Port & "/"
     End Function
