@@ -58,8 +58,8 @@ Public Class SAGHttpService
                 End Using
             End If
             resp = CType(req.GetResponse, HttpWebResponse)
-            Using Body As New MemoryStream
-                resp.GetResponseStream.CopyTo(Body)
+            Using Body As New MemoryStream, RespStream As Stream = resp.GetResponseStream
+                RespStream.CopyTo(Body)
                 RespBytes = Body.ToArray
             End Using
             Result = "OK"
@@ -70,7 +70,7 @@ Public Class SAGHttpService
     End Function
 
     Public Function GetResponseHeader(ByVal vHName As String) As String
-        Dim Result As String = resp.Headers(vHName).ToString
+        Dim Result As String = resp.Headers(vHName) & ""
         Return Result
     End Function
 

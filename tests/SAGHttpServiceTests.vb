@@ -30,7 +30,7 @@ Public Class SAGHttpServiceTests
     <Fact>
     Public Sub SendRequestPostsBodyWithUserAgentAndKeepsCookies()
         Dim Seen As New List(Of String)
-        Dim URL As String = Serve(2, "día", Sub(c)
+        Dim URL As String = Serve(3, "día", Sub(c)
             Seen.Add(c.Request.HttpMethod & c.Request.UserAgent & New StreamReader(c.Request.InputStream).ReadToEnd & c.Request.Headers("Cookie"))
             c.Response.AppendHeader("Set-Cookie", "id=7; Path=/")
         End Sub)
@@ -39,7 +39,8 @@ Public Class SAGHttpServiceTests
         Assert.Equal("OK", Http.SendRequest("POST", URL, "a=ü"))
         Assert.Equal("día", Http.ResponseBody)
         Assert.Equal("OK", Http.SendRequest("GET", URL & "next", ""))
-        Assert.Equal({"POST-UA-a=ü", "GET-UA-id=7"}, Seen)
+        Assert.Equal("OK", Http.SendRequest("GET", URL, ""))
+        Assert.Equal({"POST-UA-a=ü", "GET-UA-id=7", "GET-UA-id=7"}, Seen)
     End Sub
 
     <Fact>
@@ -47,6 +48,7 @@ Public Class SAGHttpServiceTests
         Dim Http As New SAGHttpService
         Http.SendRequest("GET", Serve(1, "saved ✓", Sub(c) c.Response.AddHeader("X-Job", "headers")), "")
         Assert.Equal("headers", Http.GetResponseHeader("X-Job"))
+        Assert.Equal("", Http.GetResponseHeader("X-None"))
         Assert.Contains("X-Job: headers", Http.getAllResponseHeaders)
         Dim FileName As String = Path.GetTempFileName
         Http.SaveToFileWHR(FileName)
