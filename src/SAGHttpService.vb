@@ -70,8 +70,7 @@ Public Class SAGHttpService
     End Function
 
     Public Function GetResponseHeader(ByVal vHName As String) As String
-        Dim Result As String = resp.Headers(vHName) & ""
-        Return Result
+        Return resp.Headers(vHName) & ""
     End Function
 
     Public Sub SaveToFileWHR(ByVal vFlNm As String)
@@ -79,13 +78,11 @@ Public Class SAGHttpService
     End Sub
     Public Function ResponseBody() As String
         ' Always decoded as UTF-8, whatever charset the response declares.
-        Dim Result As String = Encoding.UTF8.GetString(RespBytes)
-        Return Result
+        Return Encoding.UTF8.GetString(RespBytes)
     End Function
 
     Public Function getAllResponseHeaders() As String
-        Dim Result As String = resp.Headers.ToString
-        Return Result
+        Return resp.Headers.ToString
     End Function
 
     Public Function Abort() As String
