@@ -18,7 +18,7 @@ Public Class SAGHttpService
     Private RespBody As String
     Private logincookie As CookieContainer
     Private RespBytes() As Byte
-    Private tempCookies As New CookieContainer
+    Private Cookies As New CookieContainer
     Private MyProxy As IWebProxy
     Private mUserAgentWHR As String
 
@@ -48,7 +48,7 @@ Public Class SAGHttpService
         Try
             req = CType(WebRequest.Create(vURL), HttpWebRequest)
             req.Method = vMethod
-            req.CookieContainer = tempCookies
+            req.CookieContainer = Cookies
             If MyProxy IsNot Nothing Then req.Proxy = MyProxy
             If mUserAgentWHR IsNot Nothing Then req.UserAgent = mUserAgentWHR
             If vData <> "" Then
