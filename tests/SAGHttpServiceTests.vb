@@ -22,7 +22,6 @@ Public Class SAGHttpServiceTests
                          Context.Response.OutputStream.Write(Bytes, 0, Bytes.Length)
                          Context.Response.Close()
                      Next
-                     Listener.Stop()
                  End Sub)
         Return "http://localhost:" & Port & "/"
     End Function
